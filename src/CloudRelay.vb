@@ -49,7 +49,9 @@ Public Class CloudRelay
         Const chars As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789"
         Dim code As Char() = New Char(5) {}
         For i = 0 To 5
-            code(i) = chars(System.Security.Cryptography.RandomNumberGenerator.GetInt32(chars.Length))
+            Dim bytes(3) As Byte
+            System.Security.Cryptography.RandomNumberGenerator.Create().GetBytes(bytes)
+            code(i) = chars(CInt(BitConverter.ToUInt32(bytes, 0) Mod CUInt(chars.Length)))
         Next
         Return New String(code)
     End Function
@@ -59,7 +61,7 @@ Public Class CloudRelay
         _ws = New ClientWebSocket()
         
         Try
-            _ws.ConnectAsync(New Uri(RELAY_URL), Threading.CancellationToken.None).GetAwaiter().GetResult()
+            _ws.ConnectAsync(New Uri(If(Environment.GetEnvironmentVariable("ZC95_RELAY_URL"), RELAY_URL)), Threading.CancellationToken.None).GetAwaiter().GetResult()
         Catch ex As Exception
             Throw New Exception($"Failed to connect to relay server: {ex.Message}")
         End Try

@@ -55,6 +55,8 @@ Partial Class MainForm
         Me.progUpload = New System.Windows.Forms.ProgressBar()
         Me.tabPatternList = New System.Windows.Forms.TabPage()
         Me.lvPatterns = New System.Windows.Forms.ListView()
+        Me.colPatternId = New System.Windows.Forms.ColumnHeader()
+        Me.colPatternName = New System.Windows.Forms.ColumnHeader()
         Me.btnRefreshPatterns = New System.Windows.Forms.Button()
         Me.tmrPowerUpdate = New System.Windows.Forms.Timer(Me.components)
         Me.tmrQueueProcess = New System.Windows.Forms.Timer(Me.components)
@@ -411,6 +413,7 @@ Partial Class MainForm
         '
         'lvPatterns
         '
+        Me.lvPatterns.Columns.AddRange(New System.Windows.Forms.ColumnHeader() {Me.colPatternId, Me.colPatternName})
         Me.lvPatterns.FullRowSelect = True
         Me.lvPatterns.Location = New System.Drawing.Point(14, 17)
         Me.lvPatterns.Margin = New System.Windows.Forms.Padding(4, 5, 4, 5)
@@ -419,6 +422,16 @@ Partial Class MainForm
         Me.lvPatterns.TabIndex = 0
         Me.lvPatterns.UseCompatibleStateImageBehavior = False
         Me.lvPatterns.View = System.Windows.Forms.View.Details
+        '
+        'colPatternId
+        '
+        Me.colPatternId.Text = "Id"
+        Me.colPatternId.Width = 120
+        '
+        'colPatternName
+        '
+        Me.colPatternName.Text = "Name"
+        Me.colPatternName.Width = 400
         '
         'btnRefreshPatterns
         '
@@ -553,6 +566,8 @@ Partial Class MainForm
     Friend WithEvents lblSlot As Label
     Friend WithEvents progUpload As ProgressBar
     Friend WithEvents lvPatterns As ListView
+    Friend WithEvents colPatternId As ColumnHeader
+    Friend WithEvents colPatternName As ColumnHeader
     Friend WithEvents btnRefreshPatterns As Button
     Friend WithEvents tmrPowerUpdate As Timer
     Friend WithEvents tmrQueueProcess As Timer

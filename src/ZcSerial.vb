@@ -21,7 +21,7 @@ Public Class ZcSerial
         _rcvQueue = New System.Collections.Concurrent.ConcurrentQueue(Of String)()
     End Sub
 
-    Public Property RcvQueue As System.Collections.Concurrent.ConcurrentQueue(Of String)
+    Public Property RcvQueue As System.Collections.Concurrent.ConcurrentQueue(Of String) Implements IZcConnection.RcvQueue
         Get
             Return _rcvQueue
         End Get
@@ -30,7 +30,7 @@ Public Class ZcSerial
         End Set
     End Property
 
-    Public Property Debug As Boolean
+    Public Property Debug As Boolean Implements IZcConnection.Debug
         Get
             Return _debug
         End Get

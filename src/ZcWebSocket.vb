@@ -110,6 +110,14 @@ Public Class ZcWebSocket
         ' The send blocks the calling thread until it completes, and the whole message goes as
         ' a single text frame (endOfMessage is True).
         Dim buffer As New ArraySegment(Of Byte)(byteArray)
+        ' Recv's wait is set up before the message goes out, so a reply that arrives before
+        ' Recv is called still reaches it.
+        Dim sentMsgId = JObject.Parse(message)("MsgId")
+        If sentMsgId IsNot Nothing Then
+            _waitingForMsgId = CInt(sentMsgId)
+            _recvEvent.Reset()
+            _recvWaiting = True
+        End If
         ' Send the message asynchronously and wait for the operation to complete.
         _ws.SendAsync(buffer, WebSocketMessageType.Text, True, CancellationToken.None).GetAwaiter().GetResult()
     End Sub
@@ -118,10 +126,8 @@ Public Class ZcWebSocket
     ' --- Recv() Method ---
     ' Called by the connection object to wait for a response with the specified message ID.
     Public Function Recv(msgId As Integer) As String Implements IZcConnection.Recv
-        ' Set the waiting parameters and prepare for signaling.
+        ' The rest of the waiting parameters were set by Send.
         _waitingForMsgId = msgId
-        _recvWaiting = True
-        _recvEvent.Reset()
         Dim result As String = Nothing
 
         ' Waits at most 6 seconds and returns Nothing on timeout. Because _recvWaiting is
