@@ -56,7 +56,7 @@ Public Class MainFormJobTests
         Assert.Single(_unit.Received("PatternStop"))
         Assert.Equal("Disconnected", Ctl(Of Label)("lblStatus").Text)
         Assert.Equal(0, Ctl(Of ComboBox)("cmbPatterns").Items.Count)
-        Assert.True(Ui.WaitUntil(Function() _unit.Printed("client dropped")))
+        Assert.True(Ui.WaitUntil(Function() _unit.Printed("client left")))
     End Sub
 
     <Fact>
@@ -64,7 +64,7 @@ Public Class MainFormJobTests
         _form = Ui.ConnectedForm(_unit)
         _form.Close()
         Assert.Single(_unit.Received("PatternStop"))
-        Assert.True(Ui.WaitUntil(Function() _unit.Printed("client dropped")))
+        Assert.True(Ui.WaitUntil(Function() _unit.Printed("client left")))
     End Sub
 
     <Fact>
@@ -169,7 +169,7 @@ Public Class MainFormJobTests
             Assert.True(messages.SendLuaEnd())
         Next
         uploader.StopConnection()
-        Assert.True(Ui.WaitUntil(Function() _unit.Printed("client dropped")))
+        Assert.True(Ui.WaitUntil(Function() _unit.Printed("client left")))
 
         _form = Ui.ConnectedForm(_unit)
         Ctl(Of TabControl)("tabControl").SelectedTab = Ctl(Of TabPage)("tabLuaScripts")

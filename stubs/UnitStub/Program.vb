@@ -62,6 +62,7 @@ Module Program
         Catch ex As Exception When TypeOf ex Is WebSocketException OrElse TypeOf ex Is JsonException
             Console.WriteLine("client dropped: " & ex.Message)
         End Try
+        Console.WriteLine("client left")
         _client = Nothing
         socket.Dispose()
     End Sub
