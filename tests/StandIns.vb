@@ -87,10 +87,6 @@ Public Class TestViewer
         Return _got.Any(Function(m) m("Type")?.ToString() = type AndAlso (condition Is Nothing OrElse condition(m)))
     End Function
 
-    Public Function Last(type As String) As JObject
-        Return _got.Last(Function(m) m("Type")?.ToString() = type)
-    End Function
-
     Private Sub ReadLoop()
         Dim buffer(65535) As Byte
         Try
