@@ -48,11 +48,13 @@ Public Class CloudRelay
     Private Function GenerateSessionCode() As String
         Const chars As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789"
         Dim code As Char() = New Char(5) {}
-        For i = 0 To 5
-            Dim bytes(3) As Byte
-            System.Security.Cryptography.RandomNumberGenerator.Create().GetBytes(bytes)
-            code(i) = chars(CInt(BitConverter.ToUInt32(bytes, 0) Mod CUInt(chars.Length)))
-        Next
+        Dim bytes(3) As Byte
+        Using rng = System.Security.Cryptography.RandomNumberGenerator.Create()
+            For i = 0 To 5
+                rng.GetBytes(bytes)
+                code(i) = chars(CInt(BitConverter.ToUInt32(bytes, 0) Mod CUInt(chars.Length)))
+            Next
+        End Using
         Return New String(code)
     End Function
 
