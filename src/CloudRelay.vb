@@ -65,6 +65,7 @@ Public Class CloudRelay
         Try
             _ws.ConnectAsync(New Uri(If(Environment.GetEnvironmentVariable("ZC95_RELAY_URL"), RELAY_URL)), Threading.CancellationToken.None).GetAwaiter().GetResult()
         Catch ex As Exception
+            _ws.Dispose()
             Throw New Exception($"Failed to connect to relay server: {ex.Message}")
         End Try
 
@@ -93,6 +94,7 @@ Public Class CloudRelay
             End If
         Catch
         End Try
+        _ws?.Dispose()
     End Sub
 
     Private Sub SendToRelay(message As String)
@@ -120,6 +122,8 @@ Public Class CloudRelay
     Private Sub ReceiveFromRelayLoop()
         Dim receiveBuffer(4095) As Byte
         Dim segment = New ArraySegment(Of Byte)(receiveBuffer)
+        Dim decoder = Encoding.UTF8.GetDecoder()
+        Dim chars(Encoding.UTF8.GetMaxCharCount(receiveBuffer.Length)) As Char
         
         Try
             While _running AndAlso Not _cts.IsCancellationRequested
@@ -127,7 +131,7 @@ Public Class CloudRelay
                 Dim result As WebSocketReceiveResult
                 Do
                     result = _ws.ReceiveAsync(segment, _cts.Token).GetAwaiter().GetResult()
-                    sb.Append(Encoding.UTF8.GetString(receiveBuffer, 0, result.Count))
+                    sb.Append(chars, 0, decoder.GetChars(receiveBuffer, 0, result.Count, chars, 0, result.EndOfMessage))
                 Loop Until result.EndOfMessage
 
                 If result.MessageType = WebSocketMessageType.Close Then
@@ -136,7 +140,12 @@ Public Class CloudRelay
                 End If
 
                 Dim json = sb.ToString()
-                Dim msg As JObject = JObject.Parse(json)
+                Dim msg As JObject
+                Try
+                    msg = JObject.Parse(json)
+                Catch
+                    Continue While
+                End Try
                 Dim msgType = msg("Type")?.ToString()
 
                 If msgType = "SessionCreated" OrElse msgType = "SessionJoined" OrElse msgType = "SessionError" OrElse msgType = "SessionClosed" Then
@@ -150,7 +159,8 @@ Public Class CloudRelay
                         If filteredJson Is Nothing Then Continue While
                     End If
 
-                    Dim msgId = If(msg("MsgId") IsNot Nothing, CInt(msg("MsgId")), 0)
+                    Dim msgId As Integer = 0
+                    If msg("MsgId") IsNot Nothing AndAlso Not Integer.TryParse(msg("MsgId").ToString(), msgId) Then Continue While
                     Dim respMsg As String = Nothing
                     SyncLock _connection
                         _connection.Send(filteredJson)

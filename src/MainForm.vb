@@ -358,12 +358,12 @@ Public Class MainForm
         }
         If patternId IsNot Nothing Then syncMsg("PatternId") = patternId
         If details IsNot Nothing Then syncMsg("PatternDetails") = details
-        ThreadPool.QueueUserWorkItem(Sub() _webRelay.BroadcastToViewers(syncMsg.ToString(Newtonsoft.Json.Formatting.None)))
+        ThreadPool.QueueUserWorkItem(Sub() _webRelay?.BroadcastToViewers(syncMsg.ToString(Newtonsoft.Json.Formatting.None)))
     End Sub
 
     Private Sub BroadcastStateSync(msg As JObject)
         If _webRelay Is Nothing OrElse Not _webRelay.IsRunning Then Return
-        ThreadPool.QueueUserWorkItem(Sub() _webRelay.BroadcastToViewers(msg.ToString(Newtonsoft.Json.Formatting.None)))
+        ThreadPool.QueueUserWorkItem(Sub() _webRelay?.BroadcastToViewers(msg.ToString(Newtonsoft.Json.Formatting.None)))
     End Sub
 
     ' ------------------------------------------------------------------------------------------

@@ -134,7 +134,12 @@ Public Class ZcSerial
         End If
 
         ' Check MsgId field
-        Dim jsonObj = JObject.Parse(message)
+        Dim jsonObj As JObject
+        Try
+            jsonObj = JObject.Parse(message)
+        Catch ex As Newtonsoft.Json.JsonReaderException
+            Return
+        End Try
         Dim hasMsgId As Boolean = (jsonObj("MsgId") IsNot Nothing)
 
         If _recvWaiting Then

@@ -75,7 +75,9 @@ Public Class ZcWebSocket
     ' -------------------------------------------------------------------------------
     Public Sub Connect() Implements IZcConnection.Connect
         ' Initialize the ClientWebSocket instance.
+        _ws?.Dispose()
         _ws = New ClientWebSocket()
+        _cts = New CancellationTokenSource()
         ' _ip is inserted unchanged, so a host followed by a port works as well as a bare
         ' host.
         Dim uri As New Uri("ws://" & _ip & "/stream")
@@ -113,7 +115,7 @@ Public Class ZcWebSocket
         ' Recv's wait is set up before the message goes out, so a reply that arrives before
         ' Recv is called still reaches it.
         Dim sentMsgId = JObject.Parse(message)("MsgId")
-        If sentMsgId IsNot Nothing Then
+        If sentMsgId IsNot Nothing AndAlso CInt(sentMsgId) > 0 Then
             _waitingForMsgId = CInt(sentMsgId)
             _recvEvent.Reset()
             _recvWaiting = True
@@ -174,6 +176,8 @@ Public Class ZcWebSocket
         ' calls, each appended until EndOfMessage.
         Dim buffer(4095) As Byte
         Dim segment As New ArraySegment(Of Byte)(buffer)
+        Dim decoder = Encoding.UTF8.GetDecoder()
+        Dim chars(Encoding.UTF8.GetMaxCharCount(buffer.Length)) As Char
         Try
             ' Disconnected is raised from this background thread, so UI subscribers must
             ' marshal to the UI thread themselves.
@@ -183,7 +187,7 @@ Public Class ZcWebSocket
                 Do
                     ' Wait until the current frame is fully received.
                     result = _ws.ReceiveAsync(segment, _cts.Token).GetAwaiter().GetResult()
-                    completeMsg.Append(Encoding.UTF8.GetString(buffer, 0, result.Count))
+                    completeMsg.Append(chars, 0, decoder.GetChars(buffer, 0, result.Count, chars, 0, result.EndOfMessage))
                 Loop While Not result.EndOfMessage
 
                 ' A close frame ends the loop and raises Disconnected from this thread.

@@ -1,6 +1,7 @@
 ''' <summary>
 ''' The script jobs and the error paths the device jobs rest on, through ZcMessages over
-''' ZcWebSocket as MainForm joins them, against the unit's stand-in.
+''' ZcWebSocket as MainForm joins them, against the unit's stand-in; a serial frame goes to
+''' ZcSerial's handler directly, as Mono raises no DataReceived.
 ''' </summary>
 Public Class DeviceJobTests
     Implements IDisposable
@@ -52,6 +53,23 @@ Public Class DeviceJobTests
     Public Sub Details_of_a_pattern_the_unit_does_not_hold_are_nothing()
         Assert.Equal("Stand-in Waves", _messages.GetPatternDetails("5090")("Name").ToString())
         Assert.Null(_messages.GetPatternDetails("9999"))
+    End Sub
+
+    <Fact>
+    Public Sub The_same_connection_gets_replies_again_after_a_reconnect()
+        _connection.StopConnection()
+        Assert.True(Ui.WaitUntil(Function() _unit.Printed("client left")))
+        _connection.Connect()
+        Assert.Equal(2, _messages.GetPatterns().Count)
+    End Sub
+
+    <Fact>
+    Public Sub A_serial_frame_that_is_not_JSON_is_dropped_and_the_next_one_queued()
+        Dim serial As New ZcSerial("COM9")
+        Dim process = GetType(ZcSerial).GetMethod("ProcessReceivedMessage", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        process.Invoke(serial, {"{""Type"":""PowerStatus"",""Chan"})
+        process.Invoke(serial, {"{""Type"":""PowerStatus""}"})
+        Assert.Equal({"{""Type"":""PowerStatus""}"}, serial.RcvQueue.ToArray())
     End Sub
 
     <Fact>

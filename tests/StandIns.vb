@@ -79,7 +79,11 @@ Public Class TestViewer
     End Sub
 
     Public Sub Send(message As JObject)
-        Dim bytes = Encoding.UTF8.GetBytes(message.ToString(Newtonsoft.Json.Formatting.None))
+        SendText(message.ToString(Newtonsoft.Json.Formatting.None))
+    End Sub
+
+    Public Sub SendText(text As String)
+        Dim bytes = Encoding.UTF8.GetBytes(text)
         _ws.SendAsync(New ArraySegment(Of Byte)(bytes), WebSocketMessageType.Text, True, CancellationToken.None).GetAwaiter().GetResult()
     End Sub
 

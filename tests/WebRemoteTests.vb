@@ -94,6 +94,16 @@ Public Class WebRemoteTests
     End Sub
 
     <Fact>
+    Public Sub A_viewers_message_that_is_not_JSON_or_has_no_whole_MsgId_is_dropped()
+        StartRelay()
+        _viewer.SendText("not JSON")
+        _viewer.Send(New JObject From {{"Type", "PatternStop"}, {"MsgId", "x"}})
+        _viewer.Send(Msg("PatternStop", 905))
+        Assert.True(Acked(905))
+        Assert.Single(_unit.Received("PatternStop"))
+    End Sub
+
+    <Fact>
     Public Sub The_units_own_messages_reach_the_viewer_until_Stop()
         StartRelay()
         _cloud.EnqueueForward("{""Type"":""LuaScriptOutput"",""TextType"":""String"",""Text"":""hi""}")
