@@ -87,13 +87,13 @@ Public Class CloudRelay
 
     Public Sub [Stop]()
         _running = False
-        _cts?.Cancel()
         Try
             If _ws IsNot Nothing AndAlso _ws.State = WebSocketState.Open Then
-                _ws.CloseAsync(WebSocketCloseStatus.NormalClosure, "", Threading.CancellationToken.None).GetAwaiter().GetResult()
+                _ws.CloseOutputAsync(WebSocketCloseStatus.NormalClosure, "", Threading.CancellationToken.None).GetAwaiter().GetResult()
             End If
         Catch
         End Try
+        _cts?.Cancel()
         _ws?.Dispose()
     End Sub
 

@@ -153,14 +153,14 @@ Public Class ZcWebSocket
         ' Cleared before cancelling, so the receive loop's condition fails even if a receive
         ' completes normally in the meantime.
         _connected = False
-        _cts.Cancel()
         Try
             If _ws IsNot Nothing AndAlso _ws.State = WebSocketState.Open Then
-                _ws.CloseAsync(WebSocketCloseStatus.NormalClosure, "", CancellationToken.None).GetAwaiter().GetResult()
+                _ws.CloseOutputAsync(WebSocketCloseStatus.NormalClosure, "", CancellationToken.None).GetAwaiter().GetResult()
             End If
         Catch
             ' Ignore exceptions during close.
         End Try
+        _cts.Cancel()
         ' Raised on every call, whether or not the socket was still open.
         RaiseEvent Disconnected()
     End Sub
