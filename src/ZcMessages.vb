@@ -41,7 +41,6 @@ Public Class ZcMessages
 
         ' Check result
         If obj("Result") Is Nothing OrElse obj("Result").ToString() <> "OK" Then
-            Dim errMsg = obj("Error")
             Return Nothing
         End If
 
@@ -66,12 +65,7 @@ Public Class ZcMessages
             {"Type", "GetPatternDetail"},
             {"Id", patternId}
         }
-        Dim response = SendAndGet(message, "PatternDetail")
-
-        If _debug Then
-        End If
-
-        Return response
+        Return SendAndGet(message, "PatternDetail")
     End Function
 
     Public Sub PatternStart(patternId As String)

@@ -62,9 +62,6 @@ Public Class ZcSerial
     End Sub
 
     Public Sub Send(message As String) Implements IZcConnection.Send
-        If _debug Then
-        End If
-
         Dim stx As Byte() = {2}
         Dim etx As Byte() = {3}
 
@@ -130,9 +127,6 @@ Public Class ZcSerial
 
 
     Private Sub ProcessReceivedMessage(message As String)
-        If _debug Then
-        End If
-
         ' Check MsgId field
         Dim jsonObj As JObject
         Try
