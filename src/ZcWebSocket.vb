@@ -201,11 +201,11 @@ Public Class ZcWebSocket
 
                 ' Every message must be a JSON object. Anything else throws into the general
                 ' Catch below, which ends the loop and raises Disconnected.
-                Dim JsonObj As Newtonsoft.Json.Linq.JObject = JObject.Parse(message)
-                Dim idExists As Boolean = (JsonObj("MsgId") IsNot Nothing)
+                Dim jsonObj As JObject = JObject.Parse(message)
+                Dim idExists As Boolean = (jsonObj("MsgId") IsNot Nothing)
                 ' Only a message whose MsgId equals the awaited id wakes Recv; replies
                 ' carrying other ids are queued.
-                If _recvWaiting AndAlso idExists AndAlso CInt(JsonObj("MsgId")) = _waitingForMsgId Then
+                If _recvWaiting AndAlso idExists AndAlso CInt(jsonObj("MsgId")) = _waitingForMsgId Then
                     ' Matching response received: store the message and signal Recv().
                     _pendingRecvMessage = message
                     _recvEvent.Set()
