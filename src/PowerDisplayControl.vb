@@ -14,7 +14,7 @@ Public Class PowerDisplayControl
     ''' <summary>
     ''' Power values here use a 0..1000 scale, where 1000 is the full bar height and 100%.
     ''' </summary>
-    Private _powerLevel As Integer = 0
+    Private _maxPowerLevel As Integer = 0
     Private _actualPowerLevel As Integer = 0
     Private _powerLimit As Integer = 1000
     ''' <summary>
@@ -59,8 +59,8 @@ Public Class PowerDisplayControl
 
         ' Canvas: colored block area in the middle
         _canvas = New PictureBox()
-        _canvas.Width = 34
-        _canvas.Height = 204
+        _canvas.Width = BAR_WIDTH + 4
+        _canvas.Height = BAR_HEIGHT + 4
         ' Centres the canvas horizontally: (80 - 30 - 4) \ 2 = 23.
         _canvas.Location = New Point((Me.Width - BAR_WIDTH - 4) \ 2, BAR_WIDTH)
         _canvas.BorderStyle = BorderStyle.FixedSingle
@@ -99,14 +99,14 @@ Public Class PowerDisplayControl
         End If
     End Sub
 
-    ' Sets power level and marks the control for a full repaint.
+    ' Sets the max power level and marks the control for a full repaint.
     Public Sub SetMaxPowerLevel(level As Integer)
-        If _powerLevel <> level Then
-            _powerLevel = level
+        If _maxPowerLevel <> level Then
+            _maxPowerLevel = level
             _updateRequired = True
-            ' Compute the percentage as 100 - (1000 - powerLevel) / 1000 * 100.
-            Dim result As Double = 100.0 - ((1000.0 - _powerLevel) / 1000.0 * 100)
-            ' This equals _powerLevel / 10; for example, 250 gives "25.00%". The label updates
+            ' Compute the percentage as 100 - (1000 - maxPowerLevel) / 1000 * 100.
+            Dim result As Double = 100.0 - ((1000.0 - _maxPowerLevel) / 1000.0 * 100)
+            ' This equals _maxPowerLevel / 10; for example, 250 gives "25.00%". The label updates
             ' immediately, but the bar waits for UpdateDisplayIfRequired.
             _percentLabel.Text = (result.ToString("F2") & "%")
         End If
@@ -154,8 +154,8 @@ Public Class PowerDisplayControl
         Dim w As Integer = _canvas.ClientSize.Width
         Dim h As Integer = _canvas.ClientSize.Height
 
-        ' Draw power level bar (blue)
-        Dim bluePortion As Integer = CInt((h / 1000.0) * _powerLevel)
+        ' Draw max power level bar (blue)
+        Dim bluePortion As Integer = CInt((h / 1000.0) * _maxPowerLevel)
         ' The level is scaled to the client height. For example, h = 200 and level 500 give
         ' 100 px drawn up from the bottom; zero or negative results draw nothing.
         If bluePortion > 0 Then
