@@ -53,12 +53,12 @@ Public Class MinMaxControl
         End Get
     End Property
 
-    ' Public method to update the control externally (called when LIS_CHAN message arrives)
+    ' Public method to update the control externally (called when a web viewer changes this setting)
     Public Sub SetValueExternal(newValue As Integer)
         ' Clamp the value within min and max bounds
         _currentVal = Math.Max(_minVal, Math.Min(_maxVal, newValue))
-        ' Unlike the buttons, this raises no ValueChanged, so applying a value reported by the
-        ' unit is not sent back as a user change.
+        ' Unlike the buttons, this raises no ValueChanged, so a viewer's value, which the relay
+        ' has already sent to the unit, is not sent again as a host change.
         UpdateDisplay()
     End Sub
 
